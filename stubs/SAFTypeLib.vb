@@ -1,0 +1,264 @@
+' Stand-in for the SAF framework's type library (see README.md): the interfaces, enums and let_
+' helpers that the business objects in src/ use, written from their calls.
+Imports System.Runtime.CompilerServices
+Imports Mellaria.SAF.SAFParamsTypeLib
+
+Namespace Mellaria.SAF.SAFTypeLibNET
+
+    Public Interface ISAFObject
+        ReadOnly Property IsValid As Boolean
+        Function Execute(name As String, Optional ByRef params As ISAFParams = Nothing, Optional pID As Integer = 0) As Object
+        ReadOnly Property SAFType As String
+        Function Init() As Boolean
+        Function AddNew() As Boolean
+        Function Update() As Boolean
+        Function CancelUpdate() As Boolean
+        Function Delete() As Boolean
+        Function Move(off As Integer, Optional start As Object = Nothing) As Boolean
+        Function FirstRec() As Boolean
+        Function LastRec() As Boolean
+        Function PrevRec() As Boolean
+        Function NextRec() As Boolean
+        ReadOnly Property Count As Integer
+        Function Requery(Optional memberQuery As Boolean = True, Optional deep As Boolean = False, Optional localQuery As Boolean = False) As Boolean
+        Function Find(vFind As String, Optional direction As SAFFindDirectionEnum = 0) As Boolean
+        Function ChangeStructure(newFields As ISAFFields) As Boolean
+        ReadOnly Property LinkProperty As ISAFProperty
+        Function GetRows(Optional rows As Integer = -1, Optional start As Object = Nothing, Optional fields As Object = Nothing, Optional includeBookmarks As Boolean = True) As Object
+        ReadOnly Property Fields As ISAFFields
+        Property Field(pIndex As String) As Object
+        Property Order As String
+        Property Filter As String
+        Property Query As String
+        ReadOnly Property BOF As Boolean
+        ReadOnly Property EOF As Boolean
+        Property Bookmark As Object
+        Property Attributes(index As ISAFObjectAttributeEnum) As Object
+        Property Tag As Object
+        Property SAFConnect As ISAFConnect
+        Property Parent As ISAFObject
+    End Interface
+
+    Public Interface ISAFConnect
+        ReadOnly Property Parent As ISAFApplication
+        Function GetISAFObjectImpl() As ISAFObject
+        Function GetUserOption(userID As Integer, section As String, key As String, level As Integer, defaultValue As Object) As Object
+        Function GetAudit(userID As Integer, objectClass As String, objectType As String, level As Integer, kind As Integer) As LogActionEnum
+        Sub WriteLog(action As LogActionEnum, objectType As String, id As Integer, text As String, detail As String, level As Integer)
+    End Interface
+
+    Public Interface ISAFApplication
+        Function InitObject(source As String, query As String, filter As String, order As String, recordSetType As SAFRecordSetType) As ISAFObject
+        Function newISAFParams() As ISAFParams
+        Function Translate(text As String, fromLanguage As SAFLanguageEnum, toLanguage As SAFLanguageEnum) As String
+    End Interface
+
+    Public Interface ISAFFields
+        Sub Clear()
+        Function newField() As ISAFField
+        Sub Add(field As ISAFField)
+    End Interface
+
+    Public Interface ISAFField
+        Property Name As String
+        Property FType As SAFDataType
+        Property Size As Integer
+        Property Attributes(index As ISAFFieldAttributeEnum) As Boolean
+        Property IndexType As IndexTypeEnum
+        Property DefaultValue As Object
+        Property LinkObject As String
+        Property LinkAttributes As LinkAttributeEnum
+        Property LinkQuery As String
+        ReadOnly Property LinkProperty As ISAFProperty
+    End Interface
+
+    Public Interface ISAFProperty
+        Property Name As String
+        Property Value As Object
+    End Interface
+
+    ''' <summary>The let_ forms that src/ calls on mData: they set Field and Attributes.</summary>
+    Public Module SAFLetExtensions
+        <Extension>
+        Public Sub let_Field(obj As ISAFObject, name As String, value As Object)
+            obj.Field(name) = value
+        End Sub
+
+        <Extension>
+        Public Sub let_Attributes(obj As ISAFObject, index As ISAFObjectAttributeEnum, value As Object)
+            obj.Attributes(index) = value
+        End Sub
+    End Module
+
+    ''' <summary>Field kinds: every name of one kind shares its value.</summary>
+    Public Enum SAFDataType
+        N_INTEGER = 1
+        FLAGS = 1
+        SAFInteger = 1
+        SAFLong = 1
+        SAF_I4 = 1
+        SAF_UI4 = 1
+        SAFNumberType = 1
+        SAFBooleanType = 1
+        SAF_Integer = 1
+        SAF_Hex = 1
+        SafId = 1
+        SAFCurrency = 2
+        SAF_CURRENCY = 2
+        SAFFloatType = 2
+        SAF_Money = 2
+        DATE_TIME = 3
+        SAFDateTime = 3
+        SAF_DATETIME = 3
+        [STRING] = 4
+        SAFString = 4
+        SAF_STRING = 4
+        SAFStringType = 4
+        SAF_Char = 4
+        MEMO = 4
+        SAFBlob = 4
+        SAFMemoType = 4
+        SAF_Boolean = 5
+        [OBJECT] = 6
+        SAFObject = 6
+        SAF_LINK_MANY = 6
+        SAFObjectType = 6
+        SAF_RowSet = 6
+    End Enum
+
+    Public Enum ISAFObjectAttributeEnum
+        SAFErrorDescription = 1
+        SAF_OBJ_ATTR_ERRORDESCRIPTION = 1
+        ERR_ERROR_DESCRIPTION = 1
+        EREC_DESCRIPTION = 1
+        SafObjAttrErrorDescription = 1
+        SAFNotifyUpdates = 2
+        SAFAllowDeepFieldAccess = 2
+        SAF_OBJ_ATTR_ULTRA_LAZY = 2
+        GetDirect = 2
+        EREC_LET_FOR_SET = 2
+        SafObjAttrIsInvariant = 2
+        SAFReadOnly = 3
+        SAFIsGlobal = 3
+        SAF_OBJ_ATTR_APPENDONLY = 3
+        SYS_ATTRIBUTES = 3
+        EOBJ_IsLog = 3
+        SafObjAttrIsAutoIncrement = 3
+        SAFObjectUpdatingEvent = 4
+        SAFIsGlobalCleared = 4
+        SAF_OBJ_ATTR_READONLY = 4
+        SYS_CANRESTRUCTURE = 4
+        EREC_IsLinkable = 4
+        SafObjAttrIsTreeObject = 4
+        SAFPreferredQuery = 5
+        SAF_OBJ_ATTR_FACTORYID = 5
+        EOBJ_RECORD_COLOR = 5
+        SafObjAttrCaptions = 5
+        EOBJ_IsForceUpdate = 6
+        SAFDependency = 39
+        SAF_OBJ_ATTR_LOCKEDRECORDLIST = 39
+        EOBJ_MEMBER_QUERY = 39
+        SAFCustomData = 55
+        SAFClusteredParams = 55
+        SAF_OBJ_ATTR_UNIQUEINDEX = 55
+        CLUSTEREDINDEX = 55
+        EOBJ_SYS_FIELDS_DESCRIPTION = 55
+    End Enum
+
+    Public Enum ISAFFieldAttributeEnum
+        CanWrite
+        EFLD_AutoIncrement
+        EFLD_ForeignKey
+        EFLD_NoUpdate
+        EFLD_NotBlank
+        EFLD_ReadOnly
+        Hidden
+        NullsAllowed
+        [ReadOnly]
+        SAFAllowZeroLengthField
+        SAFFieldData
+        SAFFieldFixed
+        SAFFieldKey
+        SAFFieldLink
+        SAFFieldMandatory
+        SAFFieldParam
+        SAFKeyField
+        SAFMandatoryField
+        SAFRequiredField
+        SAFUpdatedField
+        SAF_FLD_ATTR_CHILD_OF_KEY
+        SAF_FLD_ATTR_DESCRIPTOR
+        SAF_FLD_ATTR_FOREIGNKEY
+        SAF_FLD_ATTR_LOCALE_ON
+        SAF_FLD_ATTR_PRIMARYKEY
+        SafAttrIsInDisplay
+        SafAttrIsNotNew
+        SafAttrIsPrimaryKey
+        SafAttrIsUserField
+        Unique
+    End Enum
+
+    Public Enum IndexTypeEnum
+        FieldIndex_Clustered
+        FieldIndex_Primary
+        MainIndex
+        SAFIndexBasicHash
+        SAFIndexBinary
+        SAF_DescendField
+        SAF_PrimaryKey
+        SAF_SIDX_PRIMARY
+        SAF_SIDX_UNIQUE
+        SAF_SingleField
+        SafIndexPrimaryKey
+        SafIndexUnique
+        SecondaryIndex
+    End Enum
+
+    <Flags>
+    Public Enum LinkAttributeEnum
+        MemberQuery = 1
+        SAFAttachToParentQuery = 2
+        SAFD_LINK_ALLFIELD = 4
+        SAFD_LINK_NODELETE = 8
+        SAFD_LINK_ONDEMAND_QUERY = 16
+        SAFDontListField = 32
+        SAFLinkComposition = 64
+        SAFLinkReadOnly = 128
+        SAFSingleRecord = 256
+        SAF_LATTR_QUERY = 512
+        SAF_LATTR_READONLY = 1024
+        SAF_LATTR_SYNCRO_INSERT = 2048
+        SAF_LATTR_SYNCRO_UPDATE = 4096
+        SafLinkAttributeLoadOnQuery = 8192
+        SafLinkAttributeMemberExists = 16384
+    End Enum
+
+    Public Enum SAFFindDirectionEnum
+        SAFFWD = 0
+        SAFFindFirst = 0
+        SAF_FND_FORWARD = 0
+        SAF_NEXT = 0
+        SafFindDirectionForward = 0
+    End Enum
+
+    Public Enum SAFLanguageEnum
+        SAF_LNG_DEFAULT = 0
+        SAF_Lang_Full = 0
+        SafLangUser = 0
+        SAF_LNG_USER = 1
+        SAF_Lang_Italian = 1
+        SafLangEnglish = 1
+    End Enum
+
+    Public Enum LogActionEnum
+        SAFD_LAD_FILTER = 1
+        SAFD_LAD_CHPROP = 2
+    End Enum
+
+    Public Enum SAFRecordSetType
+        [DEFAULT]
+        DYNASET
+        SAFD_RECORDSET
+    End Enum
+
+End Namespace
