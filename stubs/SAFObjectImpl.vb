@@ -442,7 +442,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ''' <summary>Refused while a record of Parent's dependencies (attribute 39) flagged True
         ''' refers to this one; those flagged False are deleted with it.</summary>
         Public Function Delete() As Boolean Implements ISAFObject.Delete
-            CancelUpdate()
+            If mPendingNew Then Return CancelUpdate()
+            mPending = Nothing
             If mPos < 0 OrElse mPos >= mRows.Count Then
                 SetError("No current record.")
                 Return False
