@@ -60,15 +60,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Private Shared ReadOnly QueryPattern As New Regex("^\s*SELECT\s+(?:TOP\s+(\d+)\s+)?(.+?)\s+FROM\s+(\w+)(?:\s+WHERE\s+(.+?))?(?:\s+ORDER\s+BY\s+(.+?))?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Private Shared ReadOnly TermPattern As New Regex("^\s*(\w+)\s*(<>|<=|>=|=|<|>)\s*('(?:[^']|'')*'|<\?>|[-+]?\d+(?:\.\d+)?)\s*$")
 
-        Private mConnect As ISAFConnect
-        Private mParent As ISAFObject
         Private mFields As New SAFFields
         Private ReadOnly mLinkProperty As New SAFProperty
         Private ReadOnly mAttributes As New Dictionary(Of ISAFObjectAttributeEnum, Object)
         Private mQuery As String = ""
-        Private mFilter As String = ""
-        Private mOrder As String = ""
-        Private mTag As Object
         Private mTable As String = ""
         Private mColumns As String()
         Private mRows As New List(Of Dictionary(Of String, Object))
@@ -82,7 +77,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Friend ReadOnly Property Connection As SAFConnection
             Get
-                Return CType(mConnect, SAFConnection)
+                Return CType(SAFConnect, SAFConnection)
             End Get
         End Property
 
@@ -189,10 +184,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             mColumns = If(columns = "*", Nothing, columns.Split(","c).Select(Function(c) c.Trim()).ToArray())
             Dim where As String = m.Groups(4).Value
             Dim rows As IEnumerable(Of Dictionary(Of String, Object)) =
-                Connection.Table(mTable).Where(Function(r) Matches(r, where) AndAlso Matches(r, mFilter)).ToList()
+                Connection.Table(mTable).Where(Function(r) Matches(r, where) AndAlso Matches(r, Filter)).ToList()
             Dim sorted As IOrderedEnumerable(Of Dictionary(Of String, Object)) = Nothing
             Dim byValue As IComparer(Of Object) = Comparer(Of Object).Create(AddressOf CompareValues)
-            For Each part As String In If(mOrder <> "", mOrder, m.Groups(5).Value).Split(","c)
+            For Each part As String In If(Order <> "", Order, m.Groups(5).Value).Split(","c)
                 Dim words As String() = part.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                 If words.Length = 0 Then Continue For
                 Dim column As String = words(0)
@@ -339,7 +334,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Dim key As Object = ValueOf(Current(), CStr(def.LinkProperty.Value))
             Dim entry As KeyValuePair(Of Object, ISAFObject) = Nothing
             If Not (mLinks.TryGetValue(def.Name, entry) AndAlso Object.Equals(entry.Key, key)) Then
-                Dim obj As ISAFObject = CType(mConnect.Parent, SAFApplication).MakeObject(def.LinkObject)
+                Dim obj As ISAFObject = CType(SAFConnect.Parent, SAFApplication).MakeObject(def.LinkObject)
                 obj.LinkProperty.Name = def.LinkProperty.Name
                 obj.LinkProperty.Value = key
                 obj.Filter = def.LinkQuery
@@ -429,7 +424,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                     If Not obj.EOF Then result = obj.Update() AndAlso result
                 Next
             End If
-            If savedID IsNot Nothing AndAlso mParent IsNot Nothing Then mParent.Execute("AfterUpdate", Nothing, CInt(savedID))
+            If savedID IsNot Nothing AndAlso Parent IsNot Nothing Then Parent.Execute("AfterUpdate", Nothing, CInt(savedID))
             Return result
         End Function
 
@@ -449,7 +444,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Return False
             End If
             Dim id As Object = ValueOf(mRows(mPos), "ID")
-            Dim members As Object(,) = If(mParent Is Nothing, Nothing, TryCast(mParent.Attributes(ISAFObjectAttributeEnum.SAFDependency), Object(,)))
+            Dim members As Object(,) = If(Parent Is Nothing, Nothing, TryCast(Parent.Attributes(ISAFObjectAttributeEnum.SAFDependency), Object(,)))
             Dim last As Integer = If(members Is Nothing, -1, members.GetUpperBound(0))
             For i As Integer = 0 To last
                 Dim column As String = CStr(members(i, 1))
@@ -477,7 +472,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Public ReadOnly Property SAFType As String Implements ISAFObject.SAFType
             Get
-                Return If(mParent Is Nothing, mTable, mParent.SAFType)
+                Return If(Parent Is Nothing, mTable, Parent.SAFType)
             End Get
         End Property
 
@@ -491,23 +486,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             End Set
         End Property
 
-        Public Property Filter As String Implements ISAFObject.Filter
-            Get
-                Return mFilter
-            End Get
-            Set(value As String)
-                mFilter = value
-            End Set
-        End Property
+        Public Property Filter As String = "" Implements ISAFObject.Filter
 
-        Public Property Order As String Implements ISAFObject.Order
-            Get
-                Return mOrder
-            End Get
-            Set(value As String)
-                mOrder = value
-            End Set
-        End Property
+        Public Property Order As String = "" Implements ISAFObject.Order
 
         Public Property Attributes(index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
             Get
@@ -527,31 +508,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         End Property
 
         Public Property Tag As Object Implements ISAFObject.Tag
-            Get
-                Return mTag
-            End Get
-            Set(value As Object)
-                mTag = value
-            End Set
-        End Property
 
         Public Property SAFConnect As ISAFConnect Implements ISAFObject.SAFConnect
-            Get
-                Return mConnect
-            End Get
-            Set(value As ISAFConnect)
-                mConnect = value
-            End Set
-        End Property
 
         Public Property Parent As ISAFObject Implements ISAFObject.Parent
-            Get
-                Return mParent
-            End Get
-            Set(value As ISAFObject)
-                mParent = value
-            End Set
-        End Property
 
 #End Region
 

@@ -46,13 +46,17 @@ Namespace Mellaria.SAF.ServFunctions
             For Each index As ISAFParams In indexes
                 If Not CBool(If(ParamsValue(index, "Unique"), False)) Then Continue For
                 Dim names As New List(Of String)
-                Do While ParamsValue(index, "Field_" & (names.Count + 1)) IsNot Nothing
-                    names.Add(CStr(ParamsValue(index, "Field_" & (names.Count + 1))))
+                Dim values As New List(Of Object)
+                Dim name As Object = ParamsValue(index, "Field_1")
+                Do While name IsNot Nothing
+                    names.Add(CStr(name))
+                    values.Add(obj.Field(CStr(name)))
+                    name = ParamsValue(index, "Field_" & (names.Count + 1))
                 Loop
                 For Each row As Dictionary(Of String, Object) In engine.Connection.Table(engine.TableName)
                     If SAFObjectImpl.CompareValues(SAFObjectImpl.ValueOf(row, "ID"), id) = 0 Then Continue For
-                    If names.TrueForAll(Function(n) SAFObjectImpl.CompareValues(SAFObjectImpl.ValueOf(row, n), obj.Field(n)) = 0) Then
-                        Return index.Name & ": " & String.Join(", ", names.Select(Function(n) n & " '" & CStr(obj.Field(n)) & "'")) & " is already used."
+                    If Enumerable.Range(0, names.Count).All(Function(i) SAFObjectImpl.CompareValues(SAFObjectImpl.ValueOf(row, names(i)), values(i)) = 0) Then
+                        Return index.Name & ": " & String.Join(", ", Enumerable.Range(0, names.Count).Select(Function(i) names(i) & " '" & CStr(values(i)) & "'")) & " is already used."
                     End If
                 Next
             Next
@@ -65,7 +69,8 @@ Namespace Mellaria.SAF.ServFunctions
             Dim engine As SAFObjectImpl = CType(obj, SAFObjectImpl)
             Dim targetID As Integer = CInt(Val(ParamsValue(params, "TargetID")))
             Dim table As List(Of Dictionary(Of String, Object)) = engine.Connection.Table(engine.TableName)
-            If pID = targetID OrElse engine.FindRow(table, pID) Is Nothing OrElse engine.FindRow(table, targetID) Is Nothing Then Return False
+            Dim merged As Dictionary(Of String, Object) = engine.FindRow(table, pID)
+            If pID = targetID OrElse merged Is Nothing OrElse engine.FindRow(table, targetID) Is Nothing Then Return False
             Dim members As Object(,) = TryCast(obj.Parent.Attributes(ISAFObjectAttributeEnum.SAFDependency), Object(,))
             For i As Integer = 0 To If(members Is Nothing, -1, members.GetUpperBound(0))
                 Dim column As String = CStr(members(i, 1))
@@ -73,7 +78,7 @@ Namespace Mellaria.SAF.ServFunctions
                     If SAFObjectImpl.CompareValues(SAFObjectImpl.ValueOf(row, column), pID) = 0 Then row(column) = targetID
                 Next
             Next
-            table.Remove(engine.FindRow(table, pID))
+            table.Remove(merged)
             obj.Requery()
             Return True
         End Function

@@ -26,6 +26,16 @@ Public Class PositioningTests
         Return CType(obj.Field(name), ISAFObject)
     End Function
 
+    ''' <summary>Params that merge the positions with these IDs into the target.</summary>
+    Private Function MergeParams(target As Object, ParamArray ids() As Object) As Mellaria.SAF.SAFParamsTypeLib.ISAFParams
+        Dim params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams = Connection.Parent.newISAFParams()
+        For i As Integer = 0 To ids.Length - 1
+            SAFServFunctions.ParamsValue(params, "ID", CStr(i + 1)) = ids(i)
+        Next
+        SAFServFunctions.ParamsValue(params, "TargetID") = target
+        Return params
+    End Function
+
     ''' <summary>A field of the record with that ID, as its table holds it now.</summary>
     Private Function Stored(name As String, id As Object, field As String) As Object
         Return Open(name, "ID=" & CStr(id)).Field(field)
@@ -97,11 +107,7 @@ Public Class PositioningTests
         Dim target As Object = Add(positions, "CODE", "T").Field("ID")
         Dim row As Object = Add(Open("DOPositionRow"), "IDINPOSITION", first, "IDOUTPOSITION", second).Field("ID")
 
-        Dim params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams = Connection.Parent.newISAFParams()
-        SAFServFunctions.ParamsValue(params, "ID", "1") = first
-        SAFServFunctions.ParamsValue(params, "ID", "2") = second
-        SAFServFunctions.ParamsValue(params, "TargetID") = target
-        Assert.True(CBool(positions.Execute("AggregateRecords", params)))
+        Assert.True(CBool(positions.Execute("AggregateRecords", MergeParams(target, first, second))))
         Assert.Equal(target, Stored("DOPositionRow", row, "IDINPOSITION"))
         Assert.Equal(target, Stored("DOPositionRow", row, "IDOUTPOSITION"))
         Assert.Equal(1, Open("DRPosition").Count)
@@ -109,10 +115,7 @@ Public Class PositioningTests
 
         Connection.AuditModes("DRPosition") = LogActionEnum.SAFD_LAD_CHPROP
         Dim other As Object = Add(positions, "CODE", "C").Field("ID")
-        params = Connection.Parent.newISAFParams()
-        SAFServFunctions.ParamsValue(params, "ID", "1") = other
-        SAFServFunctions.ParamsValue(params, "TargetID") = target
-        Assert.True(CBool(positions.Execute("AggregateRecords", params)))
+        Assert.True(CBool(positions.Execute("AggregateRecords", MergeParams(target, other))))
         Assert.EndsWith(vbTab & "T", Assert.Single(Connection.Log))
     End Sub
 
@@ -123,13 +126,9 @@ Public Class PositioningTests
         Dim target As Object = Add(positions, "CODE", "T").Field("ID")
         Connection.AuditModes("DRPosition") = LogActionEnum.SAFD_LAD_CHPROP
 
-        Dim params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams = Connection.Parent.newISAFParams()
-        SAFServFunctions.ParamsValue(params, "TargetID") = target
-        Assert.False(CBool(positions.Execute("AggregateRecords", params)))
+        Assert.False(CBool(positions.Execute("AggregateRecords", MergeParams(target))))
         Assert.Single(Connection.Log)
-        SAFServFunctions.ParamsValue(params, "ID", "1") = 0
-        SAFServFunctions.ParamsValue(params, "ID", "2") = merged
-        Assert.True(CBool(positions.Execute("AggregateRecords", params)))
+        Assert.True(CBool(positions.Execute("AggregateRecords", MergeParams(target, 0, merged))))
         Assert.Equal(1, Open("DRPosition").Count)
     End Sub
 
