@@ -41,7 +41,7 @@ Public Class DOPosition
 			                                                             SAFRecordSetType.DEFAULT)
 		End If
 		' Only records saved without a source document number get one assigned.
-		If (CStr(osrcDocObj.Field("SourceDocNo")) = "") Then
+		If IsDBNull(osrcDocObj.Field("SourceDocNo")) OrElse (CStr(osrcDocObj.Field("SourceDocNo")) = "") Then
 			' Takes the record with the next lower ID, whether or not its SourceDocNo is empty.
 			' Val makes the ID numeric before it goes into the SQL text.
 			odesDocObj = mSAFConnect.Parent.InitObject("SELECT TOP 1 ID, SourceDocNo FROM DOPosition WHERE ID<" & CStr(Val(CStr(osrcDocObj.Field("ID")))) & " ORDER BY ID DESC", _
@@ -59,10 +59,11 @@ Public Class DOPosition
 						digitCount += 1
 					Loop
 					sourceDocNum = CInt(Val(Right(docNo, digitCount)))
-					' The base is the text before the digits of the parsed number, so leading
-					' zeros stay in it. For "PO-0042", Len("42") = 2 gives "PO-00", and the new
-					' number is "PO-0043".
-					sourceDocBase = Left(docNo, Len(docNo) - Len(CStr(sourceDocNum)))
+					' The base is the text before the trailing digits, padded with zeros so the new
+					' number keeps their width. For "PO-0042" it is "PO-00" and the new number is
+					' "PO-0043"; "PO-0099" gives "PO-0100". A number without trailing digits is kept
+					' whole, so "PO-A" gives "PO-A1".
+					sourceDocBase = Left(docNo, Len(docNo) - digitCount) & StrDup(Math.Max(digitCount - Len(CStr(sourceDocNum + 1)), 0), "0")
 				End If
 			End If
 			odesDocObj = Nothing

@@ -275,7 +275,7 @@ Public Class DRPackage
         ' Only one branch runs per save. A DXCode generated for an empty value is not overwritten
         ' by Code in the same save. Once DXCode is filled, the user option copies Code over it on
         ' each later save.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
             mData.Field("DXCode") = mData.Field("Code")

@@ -130,7 +130,7 @@ Public Class DRPackageArt
                 .FType = SAFDataType.SAFNumberType
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
-                .IndexType = IndexTypeEnum.FieldIndex_Primary
+                .IndexType = IndexTypeEnum.SAF_SingleField
             End With
             .Add(vField)
 
@@ -141,7 +141,7 @@ Public Class DRPackageArt
                 .FType = SAFDataType.SAFNumberType
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
-                .IndexType = IndexTypeEnum.FieldIndex_Primary
+                .IndexType = IndexTypeEnum.SAF_SingleField
             End With
             .Add(vField)
 
@@ -151,7 +151,7 @@ Public Class DRPackageArt
                 .FType = SAFDataType.SAFNumberType
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
-                .IndexType = IndexTypeEnum.FieldIndex_Primary
+                .IndexType = IndexTypeEnum.SAF_SingleField
             End With
             .Add(vField)
 

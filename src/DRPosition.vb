@@ -72,7 +72,7 @@ Public Class DRPosition
             ' whole, so "12abc" becomes 12 and a non-numeric value becomes 0.
             target = mSAFConnect.Parent.InitObject("SELECT Code FROM " & Me.SAFType & " WHERE ID=" & CLng(Val(SAFServFunctions.ParamsValue(params, "TargetID"))), "", "", "", SAFRecordSetType.SAFD_RECORDSET)
             If Not target.EOF Then
-                mSAFConnect.WriteLog(LogActionEnum.SAFD_LAD_FILTER, Me.SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), _
+                mSAFConnect.WriteLog(LogActionEnum.SAFD_LAD_CHPROP, Me.SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), _
                                      Me.SAFType & " Aggregated/Updated", CStr(target.Field("code")), 0)
             End If
         End If
@@ -358,7 +358,7 @@ Public Class DRPosition
         ' DXCode is settled before the uniqueness check below. The check then sees the value that
         ' will be saved, which matters because DXCODE has a unique index. An empty DXCode is
         ' always generated. A filled one is replaced by Code only when the user option is on.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         Else
             If CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
@@ -378,9 +378,10 @@ Public Class DRPosition
         If strResult <> "" Then
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.EOBJ_IsForceUpdate) = False
-            ' The message goes on the inner object. This wrapper's own EREC_DESCRIPTION getter
-            ' returns mErrorDescription, which is a separate value that only IsValid fills.
+            ' The message goes on the inner object, and on mErrorDescription, which this
+            ' wrapper's own EREC_DESCRIPTION getter returns.
             mData.Attributes(ISAFObjectAttributeEnum.EREC_DESCRIPTION) = strResult
+            mErrorDescription = strResult
             Return False
         End If
         Dim result As Boolean = mData.Update

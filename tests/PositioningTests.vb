@@ -63,6 +63,7 @@ Public Class PositioningTests
         Assert.Equal("Code must have a value.", package.Attributes(ErrorDescription))
         package.Field("CODE") = "BOX"
         package.Field("SYS_FLAGS") = 511
+        package.Field("DXCODE") = DBNull.Value
         Assert.True(package.IsValid)
         Assert.True(package.Update())
         Assert.Equal("DRPackage-" & CStr(package.Field("ID")), Stored("DRPackage", package.Field("ID"), "DXCODE"))
@@ -72,7 +73,7 @@ Public Class PositioningTests
     <Fact>
     Public Sub PositionUpdateStampsDXCodeTimeAndFlags()
         Dim before As Date = Now
-        Dim position As ISAFObject = Add(Open("DRPosition"), "CODE", "A-01", "SYS_FLAGS", 261)
+        Dim position As ISAFObject = Add(Open("DRPosition"), "CODE", "A-01", "DXCODE", DBNull.Value, "SYS_FLAGS", 261)
         Dim dxCode As String = "DRPosition-" & CStr(position.Field("ID"))
         Assert.Equal(dxCode, Stored("DRPosition", position.Field("ID"), "DXCODE"))
         Assert.Equal(5, position.Field("SYS_FLAGS"))
@@ -94,8 +95,8 @@ Public Class PositioningTests
         second.AddNew()
         second.Field("CODE") = "A-01"
         Assert.False(second.Update())
-        Assert.False(second.IsValid)
         Assert.Contains("CODE 'A-01'", CStr(second.Attributes(ErrorDescription)))
+        Assert.False(second.IsValid)
         Assert.Equal(1, Open("DRPosition").Count)
     End Sub
 
@@ -151,8 +152,11 @@ Public Class PositioningTests
         Dim documents As ISAFObject = Open("DOPosition")
         Assert.Equal("1", Add(documents).Field("SOURCEDOCNO"))
         Assert.Equal("PO-0042", Add(documents, "SOURCEDOCNO", "PO-0042").Field("SOURCEDOCNO"))
-        Dim id As Object = Add(documents).Field("ID")
+        Dim id As Object = Add(documents, "SOURCEDOCNO", DBNull.Value).Field("ID")
         Assert.Equal("PO-0043", Stored("DOPosition", id, "SOURCEDOCNO"))
+        Add(documents, "SOURCEDOCNO", "PO-0099")
+        id = Add(documents).Field("ID")
+        Assert.Equal("PO-0100", Stored("DOPosition", id, "SOURCEDOCNO"))
     End Sub
 
     <Fact>
