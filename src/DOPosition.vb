@@ -110,7 +110,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "ID"
-				.FType = SAFDataType.N_INTEGER
+				.FType = SAFDataType.SAFInteger
 				.Attributes(ISAFFieldAttributeEnum.SAFKeyField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
 				.IndexType = IndexTypeEnum.SecondaryIndex
@@ -119,21 +119,21 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "SYS_FLAGS"
-				.FType = SAFDataType.FLAGS
+				.FType = SAFDataType.SAFFlags
 				.Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
 			End With
 			.Add(pField)
 			pField = .newField
 			With pField
 				.Name = "TS"
-				.FType = SAFDataType.DATE_TIME
+				.FType = SAFDataType.SAFDateTime
 				.Attributes(ISAFFieldAttributeEnum.SAFUpdatedField) = True
 			End With
 			.Add(pField)
 			pField = .newField
 			With pField
 				.Name = "SOURCEDOCNO"
-				.FType = SAFDataType.STRING
+				.FType = SAFDataType.SAFString
 				.Size = 127
 				.Attributes(ISAFFieldAttributeEnum.SAFAllowZeroLengthField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFUpdatedField) = True
@@ -142,7 +142,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "OPERATIONTYPE"
-				.FType = SAFDataType.STRING
+				.FType = SAFDataType.SAFString
 				.Size = 127
 				.Attributes(ISAFFieldAttributeEnum.SAFAllowZeroLengthField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFUpdatedField) = True
@@ -151,7 +151,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "EXTID"
-				.FType = SAFDataType.STRING
+				.FType = SAFDataType.SAFString
 				.Size = 127
 				.Attributes(ISAFFieldAttributeEnum.SAFAllowZeroLengthField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFUpdatedField) = True
@@ -160,21 +160,21 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "EXPLANATION"
-				.FType = SAFDataType.MEMO
+				.FType = SAFDataType.SAFMemo
 				.Attributes(ISAFFieldAttributeEnum.SAFUpdatedField) = True
 			End With
 			.Add(pField)
 			pField = .newField
 			With pField
 				.Name = "DOCDATE"
-				.FType = SAFDataType.DATE_TIME
+				.FType = SAFDataType.SAFDateTime
 				.Attributes(ISAFFieldAttributeEnum.SAFUpdatedField) = True
 			End With
 			.Add(pField)
 			pField = .newField
 			With pField
 				.Name = "IDGDOCUMENT"
-				.FType = SAFDataType.N_INTEGER
+				.FType = SAFDataType.SAFInteger
 				.Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFRequiredField) = True
 				.IndexType = IndexTypeEnum.MainIndex
@@ -183,7 +183,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "IDSAFUSER"
-				.FType = SAFDataType.N_INTEGER
+				.FType = SAFDataType.SAFInteger
 				.Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFRequiredField) = True
 			End With
@@ -191,7 +191,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "IDWORKER"
-				.FType = SAFDataType.N_INTEGER
+				.FType = SAFDataType.SAFInteger
 				.Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFRequiredField) = True
 			End With
@@ -199,7 +199,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "DOPOSITIONROW"
-				.FType = SAFDataType.OBJECT
+				.FType = SAFDataType.SAFObject
 				.LinkObject = "DOPOSITIONROW"
 				' Rows are matched on their IDDOPOSITION against this record's ID.
 				.LinkAttributes = LinkAttributeEnum.SAFLinkComposition Or LinkAttributeEnum.SAFAttachToParentQuery Or LinkAttributeEnum.SAFDontListField
@@ -213,7 +213,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "GDOCUMENT"
-				.FType = SAFDataType.OBJECT
+				.FType = SAFDataType.SAFObject
 				.LinkObject = "GDOCUMENT"
 				' Single linked record, found where its ID equals this record's IDGDOCUMENT.
 				' SAFUSER and WORKER below follow the same pattern.
@@ -228,7 +228,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "SAFUSER"
-				.FType = SAFDataType.OBJECT
+				.FType = SAFDataType.SAFObject
 				.LinkObject = "SAFUSER"
 				.LinkAttributes = LinkAttributeEnum.SAFSingleRecord
 				.LinkQuery = "ID=<?>"
@@ -241,7 +241,7 @@ Public Class DOPosition
 			pField = .newField
 			With pField
 				.Name = "WORKER"
-				.FType = SAFDataType.OBJECT
+				.FType = SAFDataType.SAFObject
 				.LinkObject = "EREMPLOYEE"
 				.LinkAttributes = LinkAttributeEnum.SAFSingleRecord
 				.LinkQuery = "ID=<?>"

@@ -45,7 +45,7 @@ Public Class DOPositionRow
             f = .newField
             With f
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.SAFLong
+                .FType = SAFDataType.SAFFlags
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldKey) = True
             End With
             .Add(f)
@@ -112,7 +112,7 @@ Public Class DOPositionRow
             f = .newField
             With f
                 .Name = "EXPLANATION"
-                .FType = SAFDataType.SAFBlob
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldData) = True
             End With
             .Add(f)

@@ -69,7 +69,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "ID"
-            .FType = SAFDataType.SAF_I4
+            .FType = SAFDataType.SAFInteger
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_PRIMARYKEY) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_CHILD_OF_KEY) = True
             .IndexType = IndexTypeEnum.SAF_SIDX_PRIMARY
@@ -79,7 +79,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.SAF_UI4
+            .FType = SAFDataType.SAFFlags
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_CHILD_OF_KEY) = True
         End With
         fields.Add(field)
@@ -87,7 +87,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "WEIGHT"
-            .FType = SAFDataType.SAF_CURRENCY
+            .FType = SAFDataType.SAFCurrency
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
         End With
         fields.Add(field)
@@ -95,7 +95,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "TS"
-            .FType = SAFDataType.SAF_DATETIME
+            .FType = SAFDataType.SAFDateTime
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_CHILD_OF_KEY) = True
         End With
         fields.Add(field)
@@ -103,7 +103,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "NAME"
-            .FType = SAFDataType.SAF_STRING
+            .FType = SAFDataType.SAFString
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_DESCRIPTOR) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
@@ -113,7 +113,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "DXCODE"
-            .FType = SAFDataType.SAF_STRING
+            .FType = SAFDataType.SAFString
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_DESCRIPTOR) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
@@ -125,7 +125,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "DIMY"
-            .FType = SAFDataType.SAF_CURRENCY
+            .FType = SAFDataType.SAFCurrency
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
         End With
         fields.Add(field)
@@ -133,7 +133,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "DIMX"
-            .FType = SAFDataType.SAF_CURRENCY
+            .FType = SAFDataType.SAFCurrency
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
         End With
         fields.Add(field)
@@ -141,7 +141,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "DIMZ"
-            .FType = SAFDataType.SAF_CURRENCY
+            .FType = SAFDataType.SAFCurrency
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
         End With
         fields.Add(field)
@@ -150,7 +150,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "CODE"
-            .FType = SAFDataType.SAF_STRING
+            .FType = SAFDataType.SAFString
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_DESCRIPTOR) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
@@ -161,7 +161,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "IDGRUNIT"
-            .FType = SAFDataType.SAF_I4
+            .FType = SAFDataType.SAFInteger
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_CHILD_OF_KEY) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_FOREIGNKEY) = True
         End With
@@ -170,7 +170,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "IDWEIGHTUNIT"
-            .FType = SAFDataType.SAF_I4
+            .FType = SAFDataType.SAFInteger
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_CHILD_OF_KEY) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_FOREIGNKEY) = True
         End With
@@ -179,7 +179,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "DRPACKAGEART"
-            .FType = SAFDataType.SAF_LINK_MANY
+            .FType = SAFDataType.SAFObject
             .LinkObject = "DRPACKAGEART"
             ' Only this link to DRPACKAGEART also inserts and updates its rows with the package.
             ' IDDRPACKAGE is filled from this record's ID, which also replaces <?> in the query.
@@ -195,7 +195,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "DCURPOSBALANCE"
-            .FType = SAFDataType.SAF_LINK_MANY
+            .FType = SAFDataType.SAFObject
             .LinkObject = "DCURPOSBALANCE"
             .LinkAttributes = LinkAttributeEnum.SAF_LATTR_QUERY
             .LinkQuery = "IDDRPACKAGE=<?>"
@@ -211,7 +211,7 @@ Public Class DRPackage
             ' This is the same table reached through IDINPACKAGE, for the rows that point at this
             ' package as their inner package. It is query only, so nothing is saved through it.
             .Name = "INPACKAGEART"
-            .FType = SAFDataType.SAF_LINK_MANY
+            .FType = SAFDataType.SAFObject
             .LinkObject = "DRPACKAGEART"
             .LinkAttributes = LinkAttributeEnum.SAF_LATTR_QUERY
             .LinkQuery = "IDINPACKAGE=<?>"
@@ -227,7 +227,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "GRUNIT"
-            .FType = SAFDataType.SAF_LINK_MANY
+            .FType = SAFDataType.SAFObject
             .LinkObject = "GRUNIT"
             .LinkAttributes = LinkAttributeEnum.SAF_LATTR_READONLY
             .LinkQuery = "ID=<?>"
@@ -241,7 +241,7 @@ Public Class DRPackage
         field = fields.newField()
         With field
             .Name = "WEIGHTUNIT"
-            .FType = SAFDataType.SAF_LINK_MANY
+            .FType = SAFDataType.SAFObject
             .LinkObject = "GRUNIT"
             .LinkAttributes = LinkAttributeEnum.SAF_LATTR_READONLY
             .LinkQuery = "ID=<?>"

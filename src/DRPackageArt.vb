@@ -39,7 +39,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "ID"
-                .FType = SAFDataType.SAFNumberType
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.ReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .IndexType = IndexTypeEnum.FieldIndex_Clustered
@@ -49,7 +49,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "SYS_FLAGS"
-                .FType = SAFDataType.SAFBooleanType
+                .FType = SAFDataType.SAFFlags
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
             End With
             .Add(vField)
@@ -57,7 +57,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "WEIGHT"
-                .FType = SAFDataType.SAFFloatType
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
             End With
             .Add(vField)
@@ -65,7 +65,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "QUANTITY"
-                .FType = SAFDataType.SAFFloatType
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
             End With
             .Add(vField)
@@ -73,7 +73,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "PACKAGEQUANTITY"
-                .FType = SAFDataType.SAFNumberType
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
             End With
             .Add(vField)
@@ -83,7 +83,7 @@ Public Class DRPackageArt
                 ' EAN is limited to 127 characters and marked Unique, so two records cannot share
                 ' a barcode value.
                 .Name = "EAN"
-                .FType = SAFDataType.SAFStringType
+                .FType = SAFDataType.SAFString
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.Unique) = True
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
@@ -93,7 +93,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "DIMY"
-                .FType = SAFDataType.SAFFloatType
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
             End With
             .Add(vField)
@@ -101,7 +101,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "DIMX"
-                .FType = SAFDataType.SAFFloatType
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
             End With
             .Add(vField)
@@ -109,7 +109,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "DIMZ"
-                .FType = SAFDataType.SAFFloatType
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
             End With
             .Add(vField)
@@ -117,7 +117,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "DESCRIPTION"
-                .FType = SAFDataType.SAFMemoType
+                .FType = SAFDataType.SAFMemo
                 .Attributes(ISAFFieldAttributeEnum.CanWrite) = True
             End With
             .Add(vField)
@@ -127,7 +127,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "IDDRPACKAGE"
-                .FType = SAFDataType.SAFNumberType
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
                 .IndexType = IndexTypeEnum.SAF_SingleField
@@ -138,7 +138,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "IDGRARTICLE"
-                .FType = SAFDataType.SAFNumberType
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
                 .IndexType = IndexTypeEnum.SAF_SingleField
@@ -148,7 +148,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "IDINPACKAGE"
-                .FType = SAFDataType.SAFNumberType
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
                 .IndexType = IndexTypeEnum.SAF_SingleField
@@ -160,7 +160,7 @@ Public Class DRPackageArt
             ' must match the column name declared above exactly.
             With vField
                 .Name = "DRPACKAGE"
-                .FType = SAFDataType.SAFObjectType
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "DRPACKAGE"
                 .LinkAttributes = LinkAttributeEnum.MemberQuery
                 .LinkQuery = "ID=<?>"
@@ -174,7 +174,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "GRARTICLE"
-                .FType = SAFDataType.SAFObjectType
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "GRARTICLE"
                 .LinkAttributes = LinkAttributeEnum.MemberQuery
                 .LinkQuery = "ID=<?>"
@@ -190,7 +190,7 @@ Public Class DRPackageArt
             vField = .newField
             With vField
                 .Name = "INPACKAGE"
-                .FType = SAFDataType.SAFObjectType
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "DRPACKAGE"
                 .LinkAttributes = LinkAttributeEnum.MemberQuery
                 .LinkQuery = "ID=<?>"

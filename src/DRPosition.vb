@@ -106,7 +106,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "ID"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Integer
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.EFLD_ReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
                 .IndexType = IndexTypeEnum.SAF_PrimaryKey
@@ -115,14 +115,14 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "SYS_FLAGS"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Hex
+                .FType = SAFDataType.SAFFlags
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
             End With
             .Add(newField)
             newField = .newField
             With newField
                 .Name = "RECORD_STATE"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Char
+                .FType = SAFDataType.SAFString
                 .Size = 1
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
             End With
@@ -130,21 +130,21 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "WEIGHT"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Money
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
             End With
             .Add(newField)
             newField = .newField
             With newField
                 .Name = "TS"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_DATETIME
+                .FType = SAFDataType.SAFDateTime
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
             End With
             .Add(newField)
             newField = .newField
             With newField
                 .Name = "POSY"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Char
+                .FType = SAFDataType.SAFString
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
@@ -153,7 +153,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "POSX"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Char
+                .FType = SAFDataType.SAFString
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
@@ -162,7 +162,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "POSZ"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Char
+                .FType = SAFDataType.SAFString
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
@@ -171,7 +171,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "NAME"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Char
+                .FType = SAFDataType.SAFString
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
@@ -180,7 +180,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "DXCODE"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Char
+                .FType = SAFDataType.SAFString
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
@@ -190,28 +190,28 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "DIMY"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Money
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
             End With
             .Add(newField)
             newField = .newField
             With newField
                 .Name = "DIMX"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Money
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
             End With
             .Add(newField)
             newField = .newField
             With newField
                 .Name = "DIMZ"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Money
+                .FType = SAFDataType.SAFCurrency
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
             End With
             .Add(newField)
             newField = .newField
             With newField
                 .Name = "CODE"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Char
+                .FType = SAFDataType.SAFString
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
@@ -221,7 +221,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "ACTIVE"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Boolean
+                .FType = SAFDataType.SAFBoolean
                 .DefaultValue = "True"
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
             End With
@@ -229,7 +229,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "IDDRPOSITIONCAT"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Integer
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_ForeignKey) = True
                 .IndexType = IndexTypeEnum.SAF_SingleField
@@ -238,7 +238,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "IDGRUNIT"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Integer
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_ForeignKey) = True
             End With
@@ -246,7 +246,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "IDWEIGHTUNIT"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Integer
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_ForeignKey) = True
             End With
@@ -254,7 +254,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "IDDRSTORE"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_Integer
+                .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_ForeignKey) = True
             End With
@@ -264,7 +264,7 @@ Public Class DRPosition
                 ' This is a child row set: balance rows whose IDDRPOSITION equals this record's
                 ' ID. It is loaded on demand and marked no-delete.
                 .Name = "DCURPOSBALANCE"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_RowSet
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "DCURPOSBALANCE"
                 .LinkAttributes = LinkAttributeEnum.SAFD_LINK_NODELETE Or LinkAttributeEnum.SAFD_LINK_ONDEMAND_QUERY
                 .LinkQuery = "IDDRPOSITION=<?>"
@@ -279,7 +279,7 @@ Public Class DRPosition
                 ' The link rows below fetch the single related record whose ID equals the named
                 ' foreign key field.
                 .Name = "DRPOSITIONCAT"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_RowSet
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "DRPOSITIONCAT"
                 .LinkAttributes = LinkAttributeEnum.SAFD_LINK_ALLFIELD
                 .LinkQuery = "ID=<?>"
@@ -292,7 +292,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "GRUNIT"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_RowSet
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = LinkAttributeEnum.SAFD_LINK_ALLFIELD
                 .LinkQuery = "ID=<?>"
@@ -307,7 +307,7 @@ Public Class DRPosition
                 ' Weight units come from the same GRUNIT object as GRUNIT. They are joined through
                 ' IDWEIGHTUNIT instead of IDGRUNIT.
                 .Name = "WEIGHTUNIT"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_RowSet
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = LinkAttributeEnum.SAFD_LINK_ALLFIELD
                 .LinkQuery = "ID=<?>"
@@ -320,7 +320,7 @@ Public Class DRPosition
             newField = .newField
             With newField
                 .Name = "DRSTORE"
-                .FType = mellaria.SAF.SAFTypeLibNET.SAFDataType.SAF_RowSet
+                .FType = SAFDataType.SAFObject
                 .LinkObject = "DRSTORE"
                 .LinkAttributes = LinkAttributeEnum.SAFD_LINK_ALLFIELD
                 .LinkQuery = "ID=<?>"

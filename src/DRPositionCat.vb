@@ -55,7 +55,7 @@ Private Sub InitFields()
 		f = .newField()
 		With f
 			.Name = "ID"
-			.FType = SAFDataType.SafId
+			.FType = SAFDataType.SAFInteger
 			.Attributes(ISAFFieldAttributeEnum.SafAttrIsPrimaryKey) = True
 			.Attributes(ISAFFieldAttributeEnum.SafAttrIsNotNew) = True
 			.IndexType = IndexTypeEnum.SafIndexPrimaryKey
@@ -64,14 +64,14 @@ Private Sub InitFields()
 		f = .newField()
 		With f
 			.Name = "SYS_FLAGS"
-			.FType = SAFDataType.SafInteger
+			.FType = SAFDataType.SAFFlags
 			.Attributes(ISAFFieldAttributeEnum.SafAttrIsNotNew) = True
 		End With
 		.Add(f)
 		f = .newField()
 		With f
 			.Name = "NAME"
-			.FType = SAFDataType.SafString
+			.FType = SAFDataType.SAFString
 			.Size = 127
 			.Attributes(ISAFFieldAttributeEnum.SafAttrIsUserField) = True
 			.Attributes(ISAFFieldAttributeEnum.SafAttrIsInDisplay) = True
@@ -80,7 +80,7 @@ Private Sub InitFields()
 		f = .newField()
 		With f
 			.Name = "CODE"
-			.FType = SAFDataType.SafString
+			.FType = SAFDataType.SAFString
 			.Size = 127
 			.Attributes(ISAFFieldAttributeEnum.SafAttrIsUserField) = True
 			.Attributes(ISAFFieldAttributeEnum.SafAttrIsInDisplay) = True
@@ -92,7 +92,7 @@ Private Sub InitFields()
 		f = .newField()
 		With f
 			.Name = "DRPOSITIONARTCAT"
-			.FType = SAFDataType.SafObject
+			.FType = SAFDataType.SAFObject
 			.LinkObject = "DRPOSITIONARTCAT"
 			' Only this link adds SafLinkAttributeMemberExists. The DRPOSITION link has
 			' SafLinkAttributeLoadOnQuery alone.
@@ -109,7 +109,7 @@ Private Sub InitFields()
 		f = .newField()
 		With f
 			.Name = "DRPOSITION"
-			.FType = SAFDataType.SafObject
+			.FType = SAFDataType.SAFObject
 			.LinkObject = "DRPOSITION"
 			.LinkAttributes = LinkAttributeEnum.SafLinkAttributeLoadOnQuery
 			.LinkQuery = "IDDRPOSITIONCAT=<?>"

@@ -154,11 +154,11 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             If value Is Nothing OrElse IsDBNull(value) Then Return DBNull.Value
             If field Is Nothing Then Return value
             Select Case field.FType
-                Case SAFDataType.SAFInteger : Return CInt(value)
+                Case SAFDataType.SAFInteger, SAFDataType.SAFFlags : Return CInt(value)
                 Case SAFDataType.SAFCurrency : Return CDec(value)
                 Case SAFDataType.SAFDateTime : Return CDate(value)
-                Case SAFDataType.SAFString : Return CStr(value)
-                Case SAFDataType.SAF_Boolean : Return CBool(value)
+                Case SAFDataType.SAFString, SAFDataType.SAFMemo : Return CStr(value)
+                Case SAFDataType.SAFBoolean : Return CBool(value)
                 Case Else : Return value
             End Select
         End Function
@@ -374,10 +374,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             For Each f As ISAFField In mFields.Where(Function(d) d.LinkObject = "")
                 Dim value As Object = DBNull.Value
                 Select Case f.FType
-                    Case SAFDataType.SAFString : value = ""
-                    Case SAFDataType.SAFInteger : value = 0
+                    Case SAFDataType.SAFString, SAFDataType.SAFMemo : value = ""
+                    Case SAFDataType.SAFInteger, SAFDataType.SAFFlags : value = 0
                     Case SAFDataType.SAFCurrency : value = 0D
-                    Case SAFDataType.SAF_Boolean : value = False
+                    Case SAFDataType.SAFBoolean : value = False
                 End Select
                 mPending(f.Name) = If(f.DefaultValue Is Nothing, value, ToKind(f, f.DefaultValue))
             Next

@@ -90,40 +90,16 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         End Sub
     End Module
 
-    ''' <summary>Field kinds: every name of one kind shares its value.</summary>
+    ''' <summary>Field kinds: the engine's defaults and conversions go by kind.</summary>
     Public Enum SAFDataType
-        N_INTEGER = 1
-        FLAGS = 1
         SAFInteger = 1
-        SAFLong = 1
-        SAF_I4 = 1
-        SAF_UI4 = 1
-        SAFNumberType = 1
-        SAFBooleanType = 1
-        SAF_Integer = 1
-        SAF_Hex = 1
-        SafId = 1
         SAFCurrency = 2
-        SAF_CURRENCY = 2
-        SAFFloatType = 2
-        SAF_Money = 2
-        DATE_TIME = 3
         SAFDateTime = 3
-        SAF_DATETIME = 3
-        [STRING] = 4
         SAFString = 4
-        SAF_STRING = 4
-        SAFStringType = 4
-        SAF_Char = 4
-        MEMO = 4
-        SAFBlob = 4
-        SAFMemoType = 4
-        SAF_Boolean = 5
-        [OBJECT] = 6
+        SAFBoolean = 5
         SAFObject = 6
-        SAF_LINK_MANY = 6
-        SAFObjectType = 6
-        SAF_RowSet = 6
+        SAFFlags = 7
+        SAFMemo = 8
     End Enum
 
     Public Enum ISAFObjectAttributeEnum
