@@ -353,7 +353,7 @@ Public Class DOPosition
 				' "A.B" writes field B on the object linked through field A, splitting at the
 				' first dot only. The rest is handed to that object unchanged.
 				If InStr(1, pIndex, ".") > 0 Then
-					mData.Attributes(ISAFObjectAttributeEnum.SAFNotifyUpdates) = True
+					mData.Attributes(ISAFObjectAttributeEnum.SAFAllowDeepFieldAccess) = True
 					Dim nPos As Integer = InStr(1, pIndex, ".")
 					Dim pobj As ISAFObject = CType(mData.Field(Left(pIndex, nPos - 1)), ISAFObject)
 					pobj.Field(Mid(pIndex, nPos + 1)) = Value
@@ -438,7 +438,7 @@ Public Class DOPosition
 	Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
 		Get
 			Select Case index
-				Case ISAFObjectAttributeEnum.SAFCustomData
+				Case ISAFObjectAttributeEnum.SAFIndexDescription
 					' Index definitions: clustered and primary on ID, plus a secondary index on
 					' IDGDOCUMENT.
 					Dim pParams As ISAFParams = mSAFConnect.Parent.newISAFParams

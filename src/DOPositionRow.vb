@@ -158,7 +158,7 @@ Public Class DOPositionRow
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldLink) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldParam) = True
                 ' The four hash indexes here match the index names listed under
-                ' SAFClusteredParams.
+                ' SAFIndexDescription.
                 .IndexType = IndexTypeEnum.SAFIndexBasicHash
             End With
             .Add(f)
@@ -499,7 +499,7 @@ Public Class DOPositionRow
                 ' document-line link, primary key ID, and one single-field index for each of the
                 ' four hash-indexed link fields in InitFields. Keep both lists matching when
                 ' fields are added or renamed.
-                Case ISAFObjectAttributeEnum.SAFClusteredParams
+                Case ISAFObjectAttributeEnum.SAFIndexDescription
                     params = mSAFConnect.Parent.newISAFParams
                     ' The clustered field is written in mixed case. The file compares text
                     ' case-insensitively, but how the framework reads these names is not shown

@@ -25,7 +25,7 @@ Public Class DRPackage
             ' Errors from the engine object win, and its own description is copied so callers read
             ' it from this object.
             If Not mData.IsValid Then
-                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.SAF_OBJ_ATTR_ERRORDESCRIPTION))
+                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False
             End If
             ' With no current record there is nothing to check, so the object counts as valid.
@@ -365,10 +365,10 @@ Public Class DRPackage
                 ' A name with a dot, such as "LINK.FIELD", is split at the first dot only. The
                 ' part before the dot must name a link field that returns an ISAFObject. The rest,
                 ' which may hold more dots, is set on that object, so paths resolve one level at a
-                ' time. The ultra-lazy attribute is switched on before the linked object is
+                ' time. Deep field access is switched on before the linked object is
                 ' fetched and is left on afterwards.
                 If InStr(1, pIndex, ".", vbBinaryCompare) > 0 Then
-                    mData.let_Attributes(ISAFObjectAttributeEnum.SAF_OBJ_ATTR_ULTRA_LAZY, True)
+                    mData.let_Attributes(ISAFObjectAttributeEnum.SAFAllowDeepFieldAccess, True)
                     Dim pos As Integer, obj As ISAFObject
                     pos = InStr(1, pIndex, ".", vbBinaryCompare)
                     obj = mData.Field(Left(pIndex, pos - 1))
@@ -435,7 +435,7 @@ Public Class DRPackage
             Select Case index
                 ' These indexes must stay in step with the IndexType settings in InitFields:
                 ' primary and clustered on ID, and unique on DXCODE and on CODE.
-                Case ISAFObjectAttributeEnum.SAF_OBJ_ATTR_UNIQUEINDEX
+                Case ISAFObjectAttributeEnum.SAFIndexDescription
                     params = mSAFConnect.Parent.newISAFParams()
                     SAFServFunctions.ParamsValue(params, {"Clustered"}) = "ID"
                     SAFServFunctions.ParamsValue(params, {"Primary"}) = "ID"
@@ -444,7 +444,7 @@ Public Class DRPackage
                     SAFServFunctions.ParamsValue(params, {"U_DRPackage_CODE", "Unique"}) = True
                     SAFServFunctions.ParamsValue(params, {"U_DRPackage_CODE", "Field_1"}) = "CODE"
                     Return params
-                Case ISAFObjectAttributeEnum.SAF_OBJ_ATTR_LOCKEDRECORDLIST
+                Case ISAFObjectAttributeEnum.SAFDependency
                     ' The bounds are upper limits, giving 4 rows by 3 columns. Each row holds a
                     ' table, its column that refers to this package, and a flag. Adding a row
                     ' needs the first bound raised.
@@ -454,7 +454,7 @@ Public Class DRPackage
                     attr(2, 0) = "DRPackageArt" : attr(2, 1) = "IDINPACKAGE" : attr(2, 2) = True
                     attr(3, 0) = "DOPositionRow" : attr(3, 1) = "IDDRPACKAGE" : attr(3, 2) = True
                     Return attr
-                Case ISAFObjectAttributeEnum.SAF_OBJ_ATTR_ERRORDESCRIPTION
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 Case ISAFObjectAttributeEnum.SAF_OBJ_ATTR_APPENDONLY
                     Return False

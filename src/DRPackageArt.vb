@@ -311,9 +311,9 @@ Public Class DRPackageArt
                 ' ("DESCRIPTION") is set on that object. Further dots are passed on to it
                 ' unchanged.
                 If InStr(1, pIndex, ".") > 0 Then
-                    ' GetDirect is switched on before the link field is read and is not switched
-                    ' back off after the write.
-                    mData.let_Attributes(ISAFObjectAttributeEnum.GetDirect, True)
+                    ' Deep field access is switched on before the link field is read and is not
+                    ' switched back off after the write.
+                    mData.let_Attributes(ISAFObjectAttributeEnum.SAFAllowDeepFieldAccess, True)
                     Dim pos As Integer = InStr(1, pIndex, ".")
                     Dim fObj As ISAFObject = mData.Field(Left(pIndex, pos - 1))
                     fObj.Field(Mid(pIndex, pos + 1)) = Value
@@ -368,10 +368,10 @@ Public Class DRPackageArt
             Dim result As Boolean
             result = mData.IsValid
             If Not result Then
-                ' The description is cached here so that Attributes(ERR_ERROR_DESCRIPTION) returns
+                ' The description is cached here so that Attributes(SAFErrorDescription) returns
                 ' it. It stays "" until validation fails, and a later successful check does not
                 ' clear it.
-                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.ERR_ERROR_DESCRIPTION)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
                 Return False
             End If
             If mData.EOF Then Return True
@@ -395,7 +395,7 @@ Public Class DRPackageArt
                 ' This index description has to match the IndexType values set in InitFields:
                 ' Clustered and Primary on ID, plus one single-field index for each of the three
                 ' nullable link columns.
-                Case ISAFObjectAttributeEnum.CLUSTEREDINDEX
+                Case ISAFObjectAttributeEnum.SAFIndexDescription
                     vParams = mSAFConnect.Parent.newISAFParams
                     ParamsValue(vParams, "Clustered") = "ID"
                     ParamsValue(vParams, "Primary") = "ID"
@@ -404,7 +404,7 @@ Public Class DRPackageArt
                     ParamsValue(vParams, "I_DRPackageArt_IDINPACKAGE", "Field_1") = "IDINPACKAGE"
                     Attributes = vParams
                 ' This is answered from the local cache and never from mData.
-                Case ISAFObjectAttributeEnum.ERR_ERROR_DESCRIPTION
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Attributes = mErrorDescription
                 ' Both flags are fixed to False here rather than asked of mData.
                 Case ISAFObjectAttributeEnum.SYS_ATTRIBUTES

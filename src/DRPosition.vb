@@ -27,10 +27,10 @@ Public Class DRPosition
 
     Private ReadOnly Property IsValid As Boolean Implements ISAFObject.IsValid
         Get
-            ' The inner object's error text is copied so this object's EREC_DESCRIPTION can return
-            ' it.
+            ' The inner object's error text is copied so this object's SAFErrorDescription can
+            ' return it.
             If Not mData.IsValid Then
-                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.EREC_DESCRIPTION))
+                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription))
                 Return False
             End If
             ' With no current record there is nothing to check, so the object counts as valid.
@@ -379,8 +379,8 @@ Public Class DRPosition
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.EOBJ_IsForceUpdate) = False
             ' The message goes on the inner object, and on mErrorDescription, which this
-            ' wrapper's own EREC_DESCRIPTION getter returns.
-            mData.Attributes(ISAFObjectAttributeEnum.EREC_DESCRIPTION) = strResult
+            ' wrapper's own SAFErrorDescription getter returns.
+            mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription) = strResult
             mErrorDescription = strResult
             Return False
         End If
@@ -463,7 +463,7 @@ Public Class DRPosition
                 ' object. Non-string reference values never take this path.
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
                     ' This flag is set on mData before the nested set and is not reset here.
-                    mData.Attributes(ISAFObjectAttributeEnum.EREC_LET_FOR_SET) = True
+                    mData.Attributes(ISAFObjectAttributeEnum.SAFAllowDeepFieldAccess) = True
                     Dim pos As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
                     Dim par As ISAFObject
                     par = CType(mData.Field(CStr(Left(pIndex, pos - 1))), ISAFObject)
@@ -529,7 +529,7 @@ Public Class DRPosition
             Select Case index
                 ' This describes the indexes: ID is clustered and primary, CODE and DXCODE are
                 ' each unique, and IDDRPOSITIONCAT has a plain index.
-                Case ISAFObjectAttributeEnum.EOBJ_SYS_FIELDS_DESCRIPTION
+                Case ISAFObjectAttributeEnum.SAFIndexDescription
                     pars = mSAFConnect.Parent.newISAFParams
                     SAFServFunctions.ParamsValue(pars, "Clustered") = "ID"
                     SAFServFunctions.ParamsValue(pars, "Primary") = "ID"
@@ -539,7 +539,7 @@ Public Class DRPosition
                     SAFServFunctions.ParamsValue(pars, "U_DRPosition_CODE", "Field_1") = "CODE"
                     SAFServFunctions.ParamsValue(pars, "I_DRPosition_IDDRPOSITIONCAT", "Field_1") = "IDDRPOSITIONCAT"
                     Return pars
-                Case ISAFObjectAttributeEnum.EOBJ_MEMBER_QUERY
+                Case ISAFObjectAttributeEnum.SAFDependency
                     ' The bounds are inclusive, so this is three rows of three. Each row holds an
                     ' object name, the field that points back to this position, and a flag.
                     ' DOPositionRow appears twice, once for its inbound and once for its outbound
@@ -555,7 +555,7 @@ Public Class DRPosition
                     members(2, 1) = "IDOUTPOSITION"
                     members(2, 2) = True
                     Return members
-                Case ISAFObjectAttributeEnum.EREC_DESCRIPTION
+                Case ISAFObjectAttributeEnum.SAFErrorDescription
                     Return mErrorDescription
                 Case ISAFObjectAttributeEnum.EOBJ_IsLog
                     Return False

@@ -17,7 +17,7 @@ Private mErrorDescription As String = ""
 Private ReadOnly Property IsValid As Boolean Implements ISAFObject.IsValid
 	Get
 		If Not mData.IsValid Then
-			mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SafObjAttrErrorDescription)
+			mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorDescription)
 			Return False
 		End If
 		' With no current record there is no Code to check, so the record counts as valid.
@@ -220,7 +220,7 @@ Private Property Field(ByVal pIndex As String) As Object Implements ISAFObject.F
 		If IsReference(value) AndAlso Not (TypeOf value Is String) Then
 			mData.Field(pIndex) = value
 		ElseIf InStr(1, pIndex, ".") > 0 Then
-			mData.let_Attributes(ISAFObjectAttributeEnum.SafObjAttrIsInvariant, True)
+			mData.let_Attributes(ISAFObjectAttributeEnum.SAFAllowDeepFieldAccess, True)
 			Dim p As Integer = InStr(1, pIndex, ".")
 			Dim so As ISAFObject = mData.Field(Left(pIndex, p - 1))
 			so.Field(Mid(pIndex, p + 1)) = value
@@ -283,7 +283,7 @@ Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Im
 	Get
 		Dim p As ISAFParams
 		Select Case index
-			Case 55	'Order by Params
+			Case ISAFObjectAttributeEnum.SAFIndexDescription	'Order by Params
 				' The index description: ID is the clustered and primary key, and CODE has a
 				' unique index.
 				p = mSAFConnect.Parent.newISAFParams()
@@ -292,7 +292,7 @@ Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Im
                 SAFServFunctions.ParamsValue(p, "U_DRPositionCat_CODE", "Unique") = True
                 SAFServFunctions.ParamsValue(p, "U_DRPositionCat_CODE", "Field_1") = "CODE"
 				Return p
-			Case 39 'Linked Data Information	ObjInfo
+			Case ISAFObjectAttributeEnum.SAFDependency 'Linked Data Information	ObjInfo
 				' Each row holds a linked object type, its column that refers to this ID, and a
 				' flag. Only DRPosition has the flag set.
 				Return New Object(,) { _
@@ -300,7 +300,7 @@ Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Im
 				  {"DRPosition", "IDDRPOSITIONCAT", True}, _
 				  {"DPPositionReport", "IDDRPOSITIONCAT", False} _
 				}
-			Case ISAFObjectAttributeEnum.SafObjAttrErrorDescription
+			Case ISAFObjectAttributeEnum.SAFErrorDescription
 				Return mErrorDescription
 			Case ISAFObjectAttributeEnum.SafObjAttrIsAutoIncrement
 				Return False	'Value wird bei Update und nicht bei AddNew geändert

@@ -434,7 +434,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return True
         End Function
 
-        ''' <summary>Refused while a record of Parent's dependencies (attribute 39) flagged True
+        ''' <summary>Refused while a record of Parent's dependencies (SAFDependency) flagged True
         ''' refers to this one; those flagged False are deleted with it.</summary>
         Public Function Delete() As Boolean Implements ISAFObject.Delete
             If mPendingNew Then Return CancelUpdate()

@@ -36,11 +36,11 @@ Namespace Mellaria.SAF.ServFunctions
             Return prefix & obj.SAFType & "-" & CStr(obj.Field("ID"))
         End Function
 
-        ''' <summary>Checks the unique indexes of obj.Parent.Attributes(55) against the other records
-        ''' of the table; gives the first clash as a message, else "".</summary>
+        ''' <summary>Checks the unique indexes of obj.Parent.Attributes(SAFIndexDescription) against
+        ''' the other records of the table; gives the first clash as a message, else "".</summary>
         Public Function CheckUniqueFields(obj As ISAFObject) As String
             Dim engine As SAFObjectImpl = CType(obj, SAFObjectImpl)
-            Dim indexes As ISAFParams = TryCast(obj.Parent.Attributes(ISAFObjectAttributeEnum.SAFCustomData), ISAFParams)
+            Dim indexes As ISAFParams = TryCast(obj.Parent.Attributes(ISAFObjectAttributeEnum.SAFIndexDescription), ISAFParams)
             If indexes Is Nothing Then Return ""
             Dim id As Object = obj.Field("ID")
             For Each index As ISAFParams In indexes
@@ -63,8 +63,9 @@ Namespace Mellaria.SAF.ServFunctions
             Return ""
         End Function
 
-        ''' <summary>Merges record pID into params' TargetID: the records of obj.Parent.Attributes(39)
-        ''' that refer to pID are pointed at TargetID, then pID is deleted.</summary>
+        ''' <summary>Merges record pID into params' TargetID: the records of
+        ''' obj.Parent.Attributes(SAFDependency) that refer to pID are pointed at TargetID, then pID
+        ''' is deleted.</summary>
         Public Function AggrRec(obj As ISAFObject, pID As Integer, params As ISAFParams) As Boolean
             Dim engine As SAFObjectImpl = CType(obj, SAFObjectImpl)
             Dim targetID As Integer = CInt(Val(ParamsValue(params, "TargetID")))

@@ -104,16 +104,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     Public Enum ISAFObjectAttributeEnum
         SAFErrorDescription = 1
-        SAF_OBJ_ATTR_ERRORDESCRIPTION = 1
-        ERR_ERROR_DESCRIPTION = 1
-        EREC_DESCRIPTION = 1
-        SafObjAttrErrorDescription = 1
-        SAFNotifyUpdates = 2
         SAFAllowDeepFieldAccess = 2
-        SAF_OBJ_ATTR_ULTRA_LAZY = 2
-        GetDirect = 2
-        EREC_LET_FOR_SET = 2
-        SafObjAttrIsInvariant = 2
         SAFReadOnly = 3
         SAFIsGlobal = 3
         SAF_OBJ_ATTR_APPENDONLY = 3
@@ -132,13 +123,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SafObjAttrCaptions = 5
         EOBJ_IsForceUpdate = 6
         SAFDependency = 39
-        SAF_OBJ_ATTR_LOCKEDRECORDLIST = 39
-        EOBJ_MEMBER_QUERY = 39
-        SAFCustomData = 55
-        SAFClusteredParams = 55
-        SAF_OBJ_ATTR_UNIQUEINDEX = 55
-        CLUSTEREDINDEX = 55
-        EOBJ_SYS_FIELDS_DESCRIPTION = 55
+        SAFIndexDescription = 55
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
