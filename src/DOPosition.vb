@@ -313,7 +313,7 @@ Public Class DOPosition
 		Requery = mData.Requery(memberQuery, deep, localQuery)
 	End Function
 
-	Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFWD) As Boolean Implements ISAFObject.Find
+	Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SafFindDirectionForward) As Boolean Implements ISAFObject.Find
 		Find = mData.Find(vFind, direction)
 	End Function
 

@@ -374,7 +374,7 @@ Public Class DOPositionRow
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function ISAFObject_Find(vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindFirst) As Boolean Implements ISAFObject.Find
+    Private Function ISAFObject_Find(vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SafFindDirectionForward) As Boolean Implements ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
 

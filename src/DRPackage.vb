@@ -328,7 +328,7 @@ Public Class DRPackage
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAF_FND_FORWARD) As Boolean Implements ISAFObject.Find
+    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SafFindDirectionForward) As Boolean Implements ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
 

@@ -240,7 +240,7 @@ Public Class DRPackageArt
         FirstRec = mData.FirstRec()
     End Function
 
-    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+    Private Function Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SafFindDirectionForward) As Boolean Implements ISAFObject.Find
         Find = mData.Find(vFind, direction)
     End Function
 

@@ -38,8 +38,8 @@ Public Class DRPosition
             ' A null or empty Code fails. The message joins the two translated texts with no
             ' separator.
             If IsDBNull(mData.Field("Code")) OrElse CStr(mData.Field("Code")) = "" Then
-                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAF_Lang_Full, SAFLanguageEnum.SAF_Lang_Italian) _
-                                   & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_Lang_Full, SAFLanguageEnum.SAF_Lang_Italian)
+                mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAF_LNG_DEFAULT, SAFLanguageEnum.SAF_LNG_USER) _
+                                   & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_LNG_DEFAULT, SAFLanguageEnum.SAF_LNG_USER)
                 Return False
             End If
 
@@ -426,7 +426,7 @@ Public Class DRPosition
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAF_NEXT) As Boolean Implements ISAFObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SafFindDirectionForward) As Boolean Implements ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
 

@@ -27,7 +27,7 @@ Private ReadOnly Property IsValid As Boolean Implements ISAFObject.IsValid
 		If IsDBNull(mData.Field("Code")) OrElse mData.Field("Code") = "" Then
 			' The translated field name and the translated error text are joined with no
 			' separator.
-			mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SafLangUser, SAFLanguageEnum.SafLangEnglish) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SafLangUser, SAFLanguageEnum.SafLangEnglish)
+			mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAF_LNG_DEFAULT, SAFLanguageEnum.SAF_LNG_USER) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAF_LNG_DEFAULT, SAFLanguageEnum.SAF_LNG_USER)
 			Return False
 		End If
 		Return True

@@ -275,7 +275,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             End Set
         End Property
 
-        Public Function Find(vFind As String, Optional direction As SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+        Public Function Find(vFind As String, Optional direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SafFindDirectionForward) As Boolean Implements ISAFObject.Find
             For i As Integer = Math.Max(mPos, 0) To mRows.Count - 1
                 If Matches(mRows(i), vFind) Then Return Go(i)
             Next

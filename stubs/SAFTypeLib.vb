@@ -21,7 +21,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Function NextRec() As Boolean
         ReadOnly Property Count As Integer
         Function Requery(Optional memberQuery As Boolean = True, Optional deep As Boolean = False, Optional localQuery As Boolean = False) As Boolean
-        Function Find(vFind As String, Optional direction As SAFFindDirectionEnum = 0) As Boolean
+        Function Find(vFind As String, Optional direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SafFindDirectionForward) As Boolean
         Function ChangeStructure(newFields As ISAFFields) As Boolean
         ReadOnly Property LinkProperty As ISAFProperty
         Function GetRows(Optional rows As Integer = -1, Optional start As Object = Nothing, Optional fields As Object = Nothing, Optional includeBookmarks As Boolean = True) As Object
@@ -195,20 +195,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum SAFFindDirectionEnum
-        SAFFWD = 0
-        SAFFindFirst = 0
-        SAF_FND_FORWARD = 0
-        SAF_NEXT = 0
         SafFindDirectionForward = 0
     End Enum
 
     Public Enum SAFLanguageEnum
         SAF_LNG_DEFAULT = 0
-        SAF_Lang_Full = 0
-        SafLangUser = 0
         SAF_LNG_USER = 1
-        SAF_Lang_Italian = 1
-        SafLangEnglish = 1
     End Enum
 
     Public Enum LogActionEnum
