@@ -101,9 +101,8 @@ Public Class DOPosition
 	End Function
 
 	Private Sub InitFields()
-		Dim pFields As ISAFFields = mData.Fields
 		Dim pField As ISAFField
-		With pFields
+		With mData.Fields
 			' Clearing first means a repeated call redefines the fields instead of adding
 			' duplicates.
 			.Clear()
@@ -468,11 +467,7 @@ Public Class DOPosition
 		End Get
 		
 		Set(ByVal Value As Object)
-			If (IsReference(Value) AndAlso Not TypeOf Value Is String) Then
-				mData.Attributes(index) = Value
-			Else
-				mData.Attributes(index) = Value
-			End If
+			mData.Attributes(index) = Value
 		End Set
 	End Property
 

@@ -304,10 +304,6 @@ Public Class DOPositionRow
             params = mSAFConnect.Parent.newISAFParams
             If pID <> 0 Then SAFServFunctions.ParamsValue(params, "ID", "1") = pID
         End If
-        Dim s As String
-
-        s = name
-
         ' The generic object always receives 0 as the ID argument; any ID travels only inside
         ' params.
         Return mData.Execute(name, params, 0)
@@ -326,14 +322,11 @@ Public Class DOPositionRow
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim retVal As Boolean = mData.AddNew
-        Return retVal
+        Return mData.AddNew
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim retVal As Boolean
-        retVal = mData.Update
-        Return retVal
+        Return mData.Update
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate

@@ -53,8 +53,6 @@ Public Class DRPackage
                 SAFServFunctions.ParamsValue(params, {"ID", "1"}) = pID
             End If
         End If
-        Dim ename As String
-        ename = name
         Return mData.Execute(name, params, 0)
     End Function
 
@@ -266,9 +264,7 @@ Public Class DRPackage
     End Function
 
     Private Function AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim result As Boolean
-        result = mData.AddNew()
-        Return result
+        Return mData.AddNew()
     End Function
 
     Private Function Update() As Boolean Implements ISAFObject.Update

@@ -25,7 +25,6 @@ Public Class DRPackageArt
             If pID <> 0 Then _
             ParamsValue(params, "ID", "1") = pID
         End If
-        Dim cmd As String = name
 
         Return mData.Execute(name, params)
     End Function

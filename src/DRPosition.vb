@@ -98,9 +98,7 @@ Public Class DRPosition
 
     Private Sub InitFields()
         Dim newField As ISAFField
-        Dim mFields As ISAFFields
-        mFields = mData.Fields
-        With mFields
+        With mData.Fields
             ' Clearing first keeps a repeated call from adding the fields twice.
             .Clear()
             newField = .newField
@@ -346,8 +344,7 @@ Public Class DRPosition
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim result As Boolean = mData.AddNew
-        Return result
+        Return mData.AddNew
     End Function
 
     ''' <summary>
@@ -384,8 +381,7 @@ Public Class DRPosition
             mErrorDescription = strResult
             Return False
         End If
-        Dim result As Boolean = mData.Update
-        Return result
+        Return mData.Update
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
@@ -466,7 +462,7 @@ Public Class DRPosition
                     mData.Attributes(ISAFObjectAttributeEnum.SAFAllowDeepFieldAccess) = True
                     Dim pos As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
                     Dim par As ISAFObject
-                    par = CType(mData.Field(CStr(Left(pIndex, pos - 1))), ISAFObject)
+                    par = CType(mData.Field(Left(pIndex, pos - 1)), ISAFObject)
                     par.Field(Mid(pIndex, pos + 1)) = value
                 Else
                     mData.Field(pIndex) = value
@@ -568,11 +564,7 @@ Public Class DRPosition
             End Select
         End Get
         Set(ByVal value As Object)
-            If IsReference(value) AndAlso Not TypeOf value Is String Then
-                mData.Attributes(index) = value
-            Else
-                mData.Attributes(index) = value
-            End If
+            mData.Attributes(index) = value
         End Set
     End Property
 

@@ -43,7 +43,6 @@ Private Function Execute(ByVal name As String, Optional ByRef params As SAFParam
 			SAFServFunctions.ParamsValue(params, "ID", "1") = pID
 		End If
 	End If
-	Dim s As String = name
 	Return mData.Execute(name, params, 0)
 End Function
 
@@ -135,15 +134,11 @@ Private Function Init() As Boolean Implements ISAFObject.Init
 End Function
 
 Private Function AddNew() As Boolean Implements ISAFObject.AddNew
-	Dim b As Boolean
-	b = mData.AddNew()
-	Return b
+	Return mData.AddNew()
 End Function
 
 Private Function Update() As Boolean Implements ISAFObject.Update
-	Dim b As Boolean
-	b = mData.Update()
-	Return b
+	Return mData.Update()
 End Function
 
 Private Function CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
