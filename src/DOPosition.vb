@@ -28,7 +28,7 @@ Public Class DOPosition
 		Dim sourceDocBase As String = ""
 		Dim sourceDocNum As Integer
 		Dim osrcDocObj As ISAFObject
-		Dim odesDocObj As ISAFObject
+		Dim oprevDocObj As ISAFObject
 		osrcDocObj = CType(SAFServFunctions.ParamsValue(pParams, "DocObj"), ISAFObject)
 		On Error GoTo 0
 		If osrcDocObj Is Nothing Then
@@ -44,14 +44,14 @@ Public Class DOPosition
 		If IsDBNull(osrcDocObj.Field("SourceDocNo")) OrElse (CStr(osrcDocObj.Field("SourceDocNo")) = "") Then
 			' Takes the record with the next lower ID, whether or not its SourceDocNo is empty.
 			' Val makes the ID numeric before it goes into the SQL text.
-			odesDocObj = mSAFConnect.Parent.InitObject("SELECT TOP 1 ID, SourceDocNo FROM DOPosition WHERE ID<" & CStr(Val(CStr(osrcDocObj.Field("ID")))) & " ORDER BY ID DESC", _
+			oprevDocObj = mSAFConnect.Parent.InitObject("SELECT TOP 1 ID, SourceDocNo FROM DOPosition WHERE ID<" & CStr(Val(CStr(osrcDocObj.Field("ID")))) & " ORDER BY ID DESC", _
 			  "", _
 			  "", _
 			  "", _
 			  SAFRecordSetType.DYNASET)
-			If Not odesDocObj.EOF Then
-				If (CStr(odesDocObj.Field("SourceDocNo")) <> "") Then
-					Dim docNo As String = CStr(odesDocObj.Field("SourceDocNo"))
+			If Not oprevDocObj.EOF Then
+				If (CStr(oprevDocObj.Field("SourceDocNo")) <> "") Then
+					Dim docNo As String = CStr(oprevDocObj.Field("SourceDocNo"))
 					Dim digitCount As Integer = 0
 					' Count the trailing digits of the previous number. For "PO-0042" the loop
 					' stops at "-" with digitCount = 4, so Right gives "0042" and Val gives 42.
@@ -66,7 +66,7 @@ Public Class DOPosition
 					sourceDocBase = Left(docNo, Len(docNo) - digitCount) & StrDup(Math.Max(digitCount - Len(CStr(sourceDocNum + 1)), 0), "0")
 				End If
 			End If
-			odesDocObj = Nothing
+			oprevDocObj = Nothing
 			' If no earlier record exists, or its number is empty, the base stays "" and the
 			' number stays 0, so the result is "1".
 			osrcDocObj.Field("SourceDocNo") = sourceDocBase & CStr(sourceDocNum + 1)
