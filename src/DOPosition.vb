@@ -112,7 +112,7 @@ Public Class DOPosition
 				.FType = SAFDataType.SAFInteger
 				.Attributes(ISAFFieldAttributeEnum.SAFKeyField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
-				.IndexType = IndexTypeEnum.SecondaryIndex
+				.IndexType = IndexTypeEnum.SafIndexPrimaryKey
 			End With
 			.Add(pField)
 			pField = .newField
@@ -176,7 +176,7 @@ Public Class DOPosition
 				.FType = SAFDataType.SAFInteger
 				.Attributes(ISAFFieldAttributeEnum.SAFMandatoryField) = True
 				.Attributes(ISAFFieldAttributeEnum.SAFRequiredField) = True
-				.IndexType = IndexTypeEnum.MainIndex
+				.IndexType = IndexTypeEnum.SafIndexSingleField
 			End With
 			.Add(pField)
 			pField = .newField

@@ -35,9 +35,9 @@ Public Class DOPositionRow
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldFixed) = True
                 ' ID and SYS_FLAGS both carry the key attribute. Only ID is fixed and
-                ' binary-indexed.
+                ' has the primary key index.
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldKey) = True
-                .IndexType = IndexTypeEnum.SAFIndexBinary
+                .IndexType = IndexTypeEnum.SafIndexPrimaryKey
             End With
             .Add(f)
 
@@ -157,9 +157,9 @@ Public Class DOPositionRow
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldLink) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldParam) = True
-                ' The four hash indexes here match the index names listed under
+                ' The four single-field indexes here match the index names listed under
                 ' SAFIndexDescription.
-                .IndexType = IndexTypeEnum.SAFIndexBasicHash
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(f)
 
@@ -170,7 +170,7 @@ Public Class DOPositionRow
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldLink) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldParam) = True
-                .IndexType = IndexTypeEnum.SAFIndexBasicHash
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(f)
 
@@ -181,7 +181,7 @@ Public Class DOPositionRow
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldLink) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldParam) = True
-                .IndexType = IndexTypeEnum.SAFIndexBasicHash
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(f)
 
@@ -192,7 +192,7 @@ Public Class DOPositionRow
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldLink) = True
                 .Attributes(ISAFFieldAttributeEnum.SAFFieldParam) = True
-                .IndexType = IndexTypeEnum.SAFIndexBasicHash
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(f)
 
@@ -490,7 +490,7 @@ Public Class DOPositionRow
             Select Case index
                 ' This is rebuilt on each read. It describes the storage layout: clustered on the
                 ' document-line link, primary key ID, and one single-field index for each of the
-                ' four hash-indexed link fields in InitFields. Keep both lists matching when
+                ' four indexed link fields in InitFields. Keep both lists matching when
                 ' fields are added or renamed.
                 Case ISAFObjectAttributeEnum.SAFIndexDescription
                     params = mSAFConnect.Parent.newISAFParams

@@ -70,7 +70,7 @@ Public Class DRPackage
             .FType = SAFDataType.SAFInteger
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_PRIMARYKEY) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_CHILD_OF_KEY) = True
-            .IndexType = IndexTypeEnum.SAF_SIDX_PRIMARY
+            .IndexType = IndexTypeEnum.SafIndexPrimaryKey
         End With
         fields.Add(field)
 
@@ -115,7 +115,7 @@ Public Class DRPackage
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_DESCRIPTOR) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
-            .IndexType = IndexTypeEnum.SAF_SIDX_UNIQUE
+            .IndexType = IndexTypeEnum.SafIndexUnique
         End With
         fields.Add(field)
 
@@ -152,7 +152,7 @@ Public Class DRPackage
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_DESCRIPTOR) = True
             .Attributes(ISAFFieldAttributeEnum.SAF_FLD_ATTR_LOCALE_ON) = True
-            .IndexType = IndexTypeEnum.SAF_SIDX_UNIQUE
+            .IndexType = IndexTypeEnum.SafIndexUnique
         End With
         fields.Add(field)
 

@@ -41,7 +41,7 @@ Public Class DRPackageArt
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.ReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
-                .IndexType = IndexTypeEnum.FieldIndex_Clustered
+                .IndexType = IndexTypeEnum.SafIndexPrimaryKey
             End With
             .Add(vField)
 
@@ -129,7 +129,7 @@ Public Class DRPackageArt
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
-                .IndexType = IndexTypeEnum.SAF_SingleField
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(vField)
 
@@ -140,7 +140,7 @@ Public Class DRPackageArt
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
-                .IndexType = IndexTypeEnum.SAF_SingleField
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(vField)
 
@@ -150,7 +150,7 @@ Public Class DRPackageArt
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.Hidden) = True
                 .Attributes(ISAFFieldAttributeEnum.NullsAllowed) = True
-                .IndexType = IndexTypeEnum.SAF_SingleField
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(vField)
 

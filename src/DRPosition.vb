@@ -107,7 +107,7 @@ Public Class DRPosition
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.EFLD_ReadOnly) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
-                .IndexType = IndexTypeEnum.SAF_PrimaryKey
+                .IndexType = IndexTypeEnum.SafIndexPrimaryKey
             End With
             .Add(newField)
             newField = .newField
@@ -182,7 +182,7 @@ Public Class DRPosition
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
-                .IndexType = IndexTypeEnum.SAF_DescendField
+                .IndexType = IndexTypeEnum.SafIndexUnique
             End With
             .Add(newField)
             newField = .newField
@@ -213,7 +213,7 @@ Public Class DRPosition
                 .Size = 127
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NotBlank) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_NoUpdate) = True
-                .IndexType = IndexTypeEnum.SAF_DescendField
+                .IndexType = IndexTypeEnum.SafIndexUnique
             End With
             .Add(newField)
             newField = .newField
@@ -230,7 +230,7 @@ Public Class DRPosition
                 .FType = SAFDataType.SAFInteger
                 .Attributes(ISAFFieldAttributeEnum.EFLD_AutoIncrement) = True
                 .Attributes(ISAFFieldAttributeEnum.EFLD_ForeignKey) = True
-                .IndexType = IndexTypeEnum.SAF_SingleField
+                .IndexType = IndexTypeEnum.SafIndexSingleField
             End With
             .Add(newField)
             newField = .newField

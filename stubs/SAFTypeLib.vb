@@ -160,19 +160,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum IndexTypeEnum
-        FieldIndex_Clustered
-        FieldIndex_Primary
-        MainIndex
-        SAFIndexBasicHash
-        SAFIndexBinary
-        SAF_DescendField
-        SAF_PrimaryKey
-        SAF_SIDX_PRIMARY
-        SAF_SIDX_UNIQUE
-        SAF_SingleField
         SafIndexPrimaryKey
         SafIndexUnique
-        SecondaryIndex
+        SafIndexSingleField
     End Enum
 
     <Flags>
